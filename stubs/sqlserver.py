@@ -126,7 +126,7 @@ def run(batch):
             out += tokens + done(0x10 | more, count)
         except (sqlite3.Error, ValueError) as e:
             msg = str(e)
-            out += b'\xaa' + struct.pack('<H', 15 + 2 * len(msg)) + struct.pack('<iBBH', 50000, 1, 16, len(msg))
+            out += b'\xaa' + struct.pack('<H', 14 + 2 * len(msg)) + struct.pack('<iBBH', 50000, 1, 16, len(msg))
             out += msg.encode('utf-16-le') + b'\x00\x00' + struct.pack('<i', 1)
             out += done(0x02 | more)
     return out
