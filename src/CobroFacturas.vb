@@ -54,10 +54,13 @@ Public Class CobroFacturas
 
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        ' There is no Try here, so a Fill error propagates to the caller instead of showing a
+        ' There is no Catch here, so a Fill error propagates to the caller instead of showing a
         ' message box.
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -101,12 +104,13 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            ' The reader is returned with its connection still open; the caller owns it and must
-            ' close the reader, since nothing here closes cnn. On any error a message box is shown
-            ' and Nothing is returned, so callers must check for Nothing.
-            dr = cmd.ExecuteReader()
+            ' The reader is returned open; the caller owns it and must close the reader, which also
+            ' closes cnn. On any error cnn is closed, a message box is shown and Nothing is
+            ' returned, so callers must check for Nothing.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
@@ -131,9 +135,10 @@ Public Class CobroFacturas
             cmd.CommandText = sql
             ' Same ownership as the invoices reader: the caller closes the open reader, and
             ' Nothing means the query failed.
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
@@ -153,9 +158,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
@@ -174,9 +180,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
@@ -196,9 +203,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
@@ -221,9 +229,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
@@ -247,9 +256,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
             Return Nothing
         Finally
