@@ -35,7 +35,7 @@ Public Class CobroFacturas
                 ' The first IP-enabled adapter with a non-null MAC wins; the order follows the WMI
                 ' enumeration.
                 macAddress = CStr(mo("MacAddress"))
-                If macAddress Is Nothing = False Then
+                If macAddress IsNot Nothing Then
                     Return macAddress
                 End If
             Next
